@@ -239,8 +239,9 @@ Partial Friend Class AnimationButton
                 Case State.FOCUS
                     If Enabled Then
                         img1 = Idle
+                    Else
+                        img1 = Disabled
                     End If
-                    img1 = Disabled
                     img2 = HasFocus
             End Select
             ' When the base image is missing, pb keeps its previous image.

@@ -1,7 +1,7 @@
 Friend Class AnimationDesigner
     Inherits System.Windows.Forms.Design.ParentControlDesigner
 
-    Friend Sub New()
+    Public Sub New()
     End Sub
 
     ''' <summary>

@@ -1,10 +1,26 @@
 Public Class AnimationButtonTests
 
     Private Shared ReadOnly IdleColor As Color = Color.FromArgb(176, 208, 240)
+    Private Shared ReadOnly FocusColor As Color = Color.FromArgb(255, 208, 96)
 
     ''' <summary>The face's colour at (x, y), away from the edges that the scaling softens.</summary>
     Private Shared Function FaceAt(ByVal btn As AnimationButton, ByVal x As Integer, ByVal y As Integer) As Color
         Return CType(btn.pb.Image, Bitmap).GetPixel(x, y)
+    End Function
+
+    ''' <summary>Raises one of pb's protected On... methods, as the mouse over the face would.</summary>
+    Private Shared Sub Raise(ByVal btn As AnimationButton, ByVal method As String, ByVal e As EventArgs)
+        GetType(Control).GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(btn.pb, New Object() {e})
+    End Sub
+
+    ''' <summary>Ticks the timer until it stops; returns the number of ticks.</summary>
+    Private Shared Function TickUntilStopped(ByVal btn As AnimationButton) As Integer
+        Dim ticks As Integer = 0
+        While btn.timer.Enabled AndAlso ticks < 100
+            btn.OnTick(btn.timer, EventArgs.Empty)
+            ticks += 1
+        End While
+        Return ticks
     End Function
 
     Private Shared Sub AssertColor(ByVal expected As Color, ByVal actual As Color)
@@ -27,6 +43,37 @@ Public Class AnimationButtonTests
             Next
             Assert.True(right > left, "no text drawn")
             Assert.InRange((left + right) / 2.0, btn.Width / 2.0 - 4, btn.Width / 2.0 + 4)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HoverFadesFocusInAndOutBackToIdle()
+        Using btn As New AnimationButton
+            Dim entered, left As Integer
+            AddHandler btn.MouseEnter, Sub() entered += 1
+            AddHandler btn.MouseLeave, Sub() left += 1
+            Raise(btn, "OnMouseEnter", EventArgs.Empty)
+            Assert.True(btn.timer.Enabled)
+            Assert.Equal(4, TickUntilStopped(btn))
+            AssertColor(FocusColor, FaceAt(btn, 5, 10))
+            Raise(btn, "OnMouseLeave", EventArgs.Empty)
+            Assert.Equal(13, TickUntilStopped(btn))
+            AssertColor(IdleColor, FaceAt(btn, 5, 10))
+            Assert.False(btn.timer.Enabled)
+            Assert.Equal(1, entered)
+            Assert.Equal(1, left)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DesignSurfaceGivesAnimationDesigner()
+        Using surface As New System.ComponentModel.Design.DesignSurface()
+            surface.BeginLoad(GetType(Form))
+            Dim host = CType(surface.GetService(GetType(System.ComponentModel.Design.IDesignerHost)), System.ComponentModel.Design.IDesignerHost)
+            Dim btn As New AnimationButton
+            host.Container.Add(btn)
+            Dim designer = Assert.IsType(Of AnimationDesigner)(host.GetDesigner(btn))
+            Assert.Equal(Design.SelectionRules.AllSizeable Or Design.SelectionRules.Visible Or Design.SelectionRules.Moveable, designer.SelectionRules)
         End Using
     End Sub
 
