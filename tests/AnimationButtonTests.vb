@@ -2,6 +2,9 @@ Public Class AnimationButtonTests
 
     Private Shared ReadOnly IdleColor As Color = Color.FromArgb(176, 208, 240)
     Private Shared ReadOnly FocusColor As Color = Color.FromArgb(255, 208, 96)
+    Private Shared ReadOnly PressedColor As Color = Color.FromArgb(64, 112, 208)
+    Private Shared ReadOnly DisabledColor As Color = Color.FromArgb(160, 160, 160)
+    Private Shared ReadOnly Left As New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)
 
     ''' <summary>The face's colour at (x, y), away from the edges that the scaling softens.</summary>
     Private Shared Function FaceAt(ByVal btn As AnimationButton, ByVal x As Integer, ByVal y As Integer) As Color
@@ -74,6 +77,85 @@ Public Class AnimationButtonTests
             host.Container.Add(btn)
             Dim designer = Assert.IsType(Of AnimationDesigner)(host.GetDesigner(btn))
             Assert.Equal(Design.SelectionRules.AllSizeable Or Design.SelectionRules.Visible Or Design.SelectionRules.Moveable, designer.SelectionRules)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EnabledAndVisibleRepaintTheirFaces()
+        Using btn As New AnimationButton
+            btn.Enabled = False
+            AssertColor(DisabledColor, FaceAt(btn, 5, 10))
+            btn.Enabled = True
+            AssertColor(IdleColor, FaceAt(btn, 5, 10))
+            Raise(btn, "OnMouseDown", Left)
+            btn.Visible = False
+            btn.Visible = True
+            AssertColor(IdleColor, FaceAt(btn, 5, 10))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LeftPressClicksAndShowsPressedFaceOtherButtonsAreIgnored()
+        Using btn As New AnimationButton
+            Dim events As New List(Of String)
+            AddHandler btn.MouseDown, Sub() events.Add("down")
+            AddHandler btn.Click, Sub() events.Add("click")
+            AddHandler btn.MouseUp, Sub() events.Add("up")
+            Raise(btn, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+            Raise(btn, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+            Assert.Empty(events)
+            AssertColor(IdleColor, FaceAt(btn, 5, 10))
+            Raise(btn, "OnMouseDown", Left)
+            Assert.Equal(New String() {"down", "click"}, events)
+            AssertColor(PressedColor, FaceAt(btn, 5, 10))
+            Raise(btn, "OnMouseUp", Left)
+            Assert.Equal(New String() {"down", "click", "up"}, events)
+            AssertColor(IdleColor, FaceAt(btn, 5, 10))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EventHandlerRunsOnceOnAClickOfTheFace()
+        Using btn As New AnimationButton
+            Dim clicks As Integer
+            Dim handler As EventHandler = Sub() clicks += 1
+            btn.EventHandler = handler
+            btn.EventHandler = handler
+            Raise(btn, "OnClick", EventArgs.Empty)
+            Assert.Equal(1, clicks)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HoldOnClicksKeepsPressedFaceUntilTheNextPress()
+        Using btn As New AnimationButton With {.HoldOnClicks = True}
+            Raise(btn, "OnMouseDown", Left)
+            Raise(btn, "OnMouseUp", Left)
+            Raise(btn, "OnMouseEnter", EventArgs.Empty)
+            AssertColor(PressedColor, FaceAt(btn, 5, 10))
+            Raise(btn, "OnMouseDown", Left)
+            Raise(btn, "OnMouseUp", Left)
+            AssertColor(IdleColor, FaceAt(btn, 5, 10))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ToolTipStringIsTheTipOfTheFace()
+        Using btn As New AnimationButton With {.ToolTipString = "Saves the note"}
+            Assert.Equal("Saves the note", btn.tooltip.GetToolTip(btn.pb))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OwnIdleFaceShowsAtTheNextPaint()
+        Using btn As New AnimationButton, face As New Bitmap(10, 10)
+            Using g As Graphics = Graphics.FromImage(face)
+                g.Clear(Color.Green)
+            End Using
+            btn.Idle = face
+            btn.Enabled = False
+            btn.Enabled = True
+            AssertColor(Color.Green, FaceAt(btn, 5, 10))
         End Using
     End Sub
 
