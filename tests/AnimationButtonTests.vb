@@ -4,7 +4,7 @@ Public Class AnimationButtonTests
     Private Shared ReadOnly FocusColor As Color = Color.FromArgb(255, 208, 96)
     Private Shared ReadOnly PressedColor As Color = Color.FromArgb(64, 112, 208)
     Private Shared ReadOnly DisabledColor As Color = Color.FromArgb(160, 160, 160)
-    Private Shared ReadOnly Left As New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)
+    Private Shared ReadOnly LeftPress As New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)
 
     ''' <summary>The face's colour at (x, y), away from the edges that the scaling softens.</summary>
     Private Shared Function FaceAt(ByVal btn As AnimationButton, ByVal x As Integer, ByVal y As Integer) As Color
@@ -87,7 +87,7 @@ Public Class AnimationButtonTests
             AssertColor(DisabledColor, FaceAt(btn, 5, 10))
             btn.Enabled = True
             AssertColor(IdleColor, FaceAt(btn, 5, 10))
-            Raise(btn, "OnMouseDown", Left)
+            Raise(btn, "OnMouseDown", LeftPress)
             btn.Visible = False
             btn.Visible = True
             AssertColor(IdleColor, FaceAt(btn, 5, 10))
@@ -105,10 +105,10 @@ Public Class AnimationButtonTests
             Raise(btn, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
             Assert.Empty(events)
             AssertColor(IdleColor, FaceAt(btn, 5, 10))
-            Raise(btn, "OnMouseDown", Left)
+            Raise(btn, "OnMouseDown", LeftPress)
             Assert.Equal(New String() {"down", "click"}, events)
             AssertColor(PressedColor, FaceAt(btn, 5, 10))
-            Raise(btn, "OnMouseUp", Left)
+            Raise(btn, "OnMouseUp", LeftPress)
             Assert.Equal(New String() {"down", "click", "up"}, events)
             AssertColor(IdleColor, FaceAt(btn, 5, 10))
         End Using
@@ -129,12 +129,12 @@ Public Class AnimationButtonTests
     <Fact>
     Public Sub HoldOnClicksKeepsPressedFaceUntilTheNextPress()
         Using btn As New AnimationButton With {.HoldOnClicks = True}
-            Raise(btn, "OnMouseDown", Left)
-            Raise(btn, "OnMouseUp", Left)
+            Raise(btn, "OnMouseDown", LeftPress)
+            Raise(btn, "OnMouseUp", LeftPress)
             Raise(btn, "OnMouseEnter", EventArgs.Empty)
             AssertColor(PressedColor, FaceAt(btn, 5, 10))
-            Raise(btn, "OnMouseDown", Left)
-            Raise(btn, "OnMouseUp", Left)
+            Raise(btn, "OnMouseDown", LeftPress)
+            Raise(btn, "OnMouseUp", LeftPress)
             AssertColor(IdleColor, FaceAt(btn, 5, 10))
         End Using
     End Sub
