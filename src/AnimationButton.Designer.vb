@@ -3,6 +3,7 @@ Partial Friend Class AnimationButton
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing AndAlso components IsNot Nothing Then
             components.Dispose()
+            timer.Dispose()
         End If
         MyBase.Dispose(disposing)
     End Sub

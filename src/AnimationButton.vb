@@ -54,10 +54,10 @@ Partial Friend Class AnimationButton
             Return eh
         End Get
         Set(ByVal value As EventHandler)
-            eh = value
-            ' Removing first means that assigning the same delegate again does not attach it to
-            ' pb.Click twice.
+            ' Removing the previous delegate first means that a new one, or Nothing, replaces it,
+            ' and that assigning the same delegate again does not attach it to pb.Click twice.
             RemoveHandler pb.Click, eh
+            eh = value
             AddHandler pb.Click, eh
         End Set
     End Property
@@ -204,17 +204,17 @@ Partial Friend Class AnimationButton
             Else
 
                 ' Fade-out runs at a third of Step: from 100 with Step 25 it goes 92, 84, … 4, 0,
-                ' which is 13 ticks. A Step of 1 subtracts 0.33, which CInt rounds away, so the
-                ' alpha never falls.
-                _alpha = CInt(_alpha - Me.Step / 3.0F)
+                ' which is 13 ticks. It falls by at least 1, so a Step of 1 still reaches 0.
+                _alpha = CInt(_alpha - Math.Max(1, Me.Step / 3.0F))
                 If _alpha <= 0 Then _alpha = 0
 
                 If pauseon0 AndAlso _alpha <= 0 Then
                     ResumeAnimation(False)
                 End If
             End If
-            ' Every tick redraws the focus face, whatever state was set before.
-            curstate = State.FOCUS
+            ' Every tick redraws the focus face, unless the button is held down; the pressed face
+            ' then stays, and painting it stops the timer.
+            If Not isHeldDown Then curstate = State.FOCUS
             PaintButton()
         Catch ex As Exception
             Throw ex
@@ -246,7 +246,9 @@ Partial Friend Class AnimationButton
             End Select
             ' When the base image is missing, pb keeps its previous image.
             If Not img1 Is Nothing Then
+                Dim old As Image = pb.Image
                 pb.Image = PaintButton(img1, img2)
+                If Not old Is Nothing Then old.Dispose()
             End If
         Catch ex As Exception
             Throw ex
@@ -259,7 +261,7 @@ Partial Friend Class AnimationButton
     ''' </summary>
     Private Function PaintButton(ByVal img As Image, ByVal overlay As Image) As Image
         Dim b, retImg As Bitmap
-        Dim g As Graphics
+        Dim g As Graphics = Nothing
         Try
             b = New Bitmap(Width, Height, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
             g = Graphics.FromImage(b)
@@ -282,7 +284,8 @@ Partial Friend Class AnimationButton
                 ' with its colours unchanged.
                 ia.SetColorMatrix(New System.Drawing.Imaging.ColorMatrix(New Single()() {New Single() {1, 0, 0, 0, 0}, New Single() {0, 1, 0, 0, 0}, New Single() {0, 0, 1, 0, 0}, New Single() {0, 0, 0, CSng(_alpha / 100), 0}, New Single() {0, 0, 0, 0, 1}}))
                 Dim rc As New Rectangle(0, 0, Width, Height)
-                g.DrawImage(overlay, rc, 0, 0, pb.Width, pb.Height, GraphicsUnit.Pixel, ia)
+                g.DrawImage(overlay, rc, 0, 0, overlay.Width, overlay.Height, GraphicsUnit.Pixel, ia)
+                ia.Dispose()
                 ' Clearing the flag makes the fade-in stop happen once.
                 If pauseon0 AndAlso CSng(_alpha / 100) >= 1 Then
                     pauseon0 = False
@@ -300,10 +303,14 @@ Partial Friend Class AnimationButton
             ' centring uses Font.Height rather than the measured height.
             Dim center As Integer = CInt(Math.Round((Width - span.Width) / 2))
             Dim vcenter As Integer = CInt((Height - Font.Height) / 2.0F)
-            g.DrawString(Text, Font, New SolidBrush(ForeColor), center, vcenter)
+            Using brush As New SolidBrush(ForeColor)
+                g.DrawString(Text, Font, brush, center, vcenter)
+            End Using
             retImg = b
         Catch
             Return Nothing
+        Finally
+            If Not g Is Nothing Then g.Dispose()
         End Try
 
         Return retImg

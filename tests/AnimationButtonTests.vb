@@ -123,6 +123,9 @@ Public Class AnimationButtonTests
             btn.EventHandler = handler
             Raise(btn, "OnClick", EventArgs.Empty)
             Assert.Equal(1, clicks)
+            btn.EventHandler = Nothing
+            Raise(btn, "OnClick", EventArgs.Empty)
+            Assert.Equal(1, clicks)
         End Using
     End Sub
 
@@ -132,6 +135,7 @@ Public Class AnimationButtonTests
             Raise(btn, "OnMouseDown", LeftPress)
             Raise(btn, "OnMouseUp", LeftPress)
             Raise(btn, "OnMouseEnter", EventArgs.Empty)
+            TickUntilStopped(btn)
             AssertColor(PressedColor, FaceAt(btn, 5, 10))
             Raise(btn, "OnMouseDown", LeftPress)
             Raise(btn, "OnMouseUp", LeftPress)
@@ -147,15 +151,24 @@ Public Class AnimationButtonTests
     End Sub
 
     <Fact>
-    Public Sub OwnIdleFaceShowsAtTheNextPaint()
-        Using btn As New AnimationButton, face As New Bitmap(10, 10)
+    Public Sub OwnFacesShowAtTheNextPaint()
+        Using btn As New AnimationButton, face As New Bitmap(10, 10), focus As New Bitmap(20, 20)
             Using g As Graphics = Graphics.FromImage(face)
                 g.Clear(Color.Green)
+            End Using
+            Using g As Graphics = Graphics.FromImage(focus)
+                g.Clear(Color.Red)
+                g.FillRectangle(Brushes.Blue, 10, 0, 10, 20)
             End Using
             btn.Idle = face
             btn.Enabled = False
             btn.Enabled = True
             AssertColor(Color.Green, FaceAt(btn, 5, 10))
+            ' An overlay of another size is scaled whole over the face, as the base image is.
+            btn.HasFocus = focus
+            Raise(btn, "OnMouseEnter", EventArgs.Empty)
+            TickUntilStopped(btn)
+            AssertColor(Color.Blue, FaceAt(btn, btn.Width - 5, 10))
         End Using
     End Sub
 
