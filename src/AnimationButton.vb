@@ -43,7 +43,7 @@ Partial Friend Class AnimationButton
     Private isHeldDown As Boolean = False
     Private pauseon1 As Boolean = False
     Private pauseon0 As Boolean = False
-    Private _toolt As String = Nothing
+    Private _toolTipString As String = Nothing
     Private _step As Integer = 25
     Private eh As EventHandler
     Private holdonclick As Boolean = False
@@ -115,7 +115,7 @@ Partial Friend Class AnimationButton
     ''' pb covers the button and gets the mouse, so these handlers listen on pb and pass each event
     ''' on to the button's own subscribers.
     ''' </summary>
-    Private Sub MyBase_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles pb.Enter, pb.MouseEnter
+    Private Sub pb_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles pb.Enter, pb.MouseEnter
         Try
             If Not isHeldDown Then
                 curstate = State.FOCUS
@@ -133,7 +133,7 @@ Partial Friend Class AnimationButton
         End Try
     End Sub
 
-    Private Sub MyBase_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pb.MouseDown
+    Private Sub pb_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pb.MouseDown
         Try
             ' Other buttons return early, so the button's MouseDown never sees them.
             If e.Button <> Windows.Forms.MouseButtons.Left Then Return
@@ -151,7 +151,7 @@ Partial Friend Class AnimationButton
     End Sub
 
 
-    Private Sub MyBase_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles pb.Leave, pb.MouseLeave
+    Private Sub pb_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles pb.Leave, pb.MouseLeave
         Try
             ' The fade-out always starts at 100, even if the fade-in stopped partway.
             _alpha = 100
@@ -164,7 +164,7 @@ Partial Friend Class AnimationButton
         End Try
     End Sub
 
-    Private Sub MyBase_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pb.MouseUp
+    Private Sub pb_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pb.MouseUp
         Try
             If e.Button <> Windows.Forms.MouseButtons.Left Then Return
             If Not isHeldDown Then
@@ -397,12 +397,12 @@ Partial Friend Class AnimationButton
     <System.ComponentModel.DefaultValueAttribute(GetType(String), Nothing)> _
     Friend Property ToolTipString() As String
         Get
-            Return _toolt
+            Return _toolTipString
         End Get
         Set(ByVal value As String)
-            _toolt = value
+            _toolTipString = value
             ' The tip is attached to pb because pb is the control the mouse hovers over.
-            tooltip.SetToolTip(pb, _toolt)
+            tooltip.SetToolTip(pb, _toolTipString)
         End Set
     End Property
 
