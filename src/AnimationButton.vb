@@ -260,7 +260,7 @@ Partial Friend Class AnimationButton
     ''' pb.Image.
     ''' </summary>
     Private Function PaintButton(ByVal img As Image, ByVal overlay As Image) As Image
-        Dim b, retImg As Bitmap
+        Dim b As Bitmap
         Dim g As Graphics = Nothing
         Try
             b = New Bitmap(Width, Height, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
@@ -287,12 +287,12 @@ Partial Friend Class AnimationButton
                 g.DrawImage(overlay, rc, 0, 0, overlay.Width, overlay.Height, GraphicsUnit.Pixel, ia)
                 ia.Dispose()
                 ' Clearing the flag makes the fade-in stop happen once.
-                If pauseon0 AndAlso CSng(_alpha / 100) >= 1 Then
+                If pauseon0 AndAlso _alpha / 100 >= 1 Then
                     pauseon0 = False
                     ResumeAnimation(False)
                 End If
 
-                If pauseon1 AndAlso CSng(_alpha / 100) <= 0 Then
+                If pauseon1 AndAlso _alpha / 100 <= 0 Then
                     pauseon1 = False
                     ResumeAnimation(False)
                     PaintButton()
@@ -306,14 +306,13 @@ Partial Friend Class AnimationButton
             Using brush As New SolidBrush(ForeColor)
                 g.DrawString(Text, Font, brush, center, vcenter)
             End Using
-            retImg = b
         Catch
             Return Nothing
         Finally
             If Not g Is Nothing Then g.Dispose()
         End Try
 
-        Return retImg
+        Return b
     End Function
 
     Friend Sub ResumeAnimation(ByVal should As Boolean)
